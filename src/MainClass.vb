@@ -140,7 +140,7 @@ Public Class MainClass
             '実行ファイルディレクトリ取得
             wpath = filePath
             ' Folder of the running tool, e.g. C:\work\patch.exe gives C:\work.
-            Dim myPath As String = Left(wpath, InStrRev(wpath, "\") - 1)
+            Dim myPath As String = Left(wpath, InStrRev(wpath, Path.DirectorySeparatorChar) - 1)
 
 
             Dim dirInfo As New IO.DirectoryInfo(myPath)
@@ -153,13 +153,13 @@ Public Class MainClass
                 setupB = True
 
                 '差分フォルダのバージョンを変数へ格納
-                SetupFolderVer = di.ToString
+                SetupFolderVer = di.Name
 
                 '差分フォルダのフルパスを変数へ格納
                 SetupFolderpath = di.FullName
 
                 ' Parent of the package folder, i.e. the folder holding this tool.
-                SetupFolder = Left(di.FullName, InStrRev(di.FullName, "\") - 1)
+                SetupFolder = Left(di.FullName, InStrRev(di.FullName, Path.DirectorySeparatorChar) - 1)
 
             Next
 
@@ -185,7 +185,7 @@ Public Class MainClass
             End If
 
             'FolderName(F:\ゆうプリR\x64) が存在している場合に削除される。
-            If System.IO.Directory.Exists(strFolderPath + "\x64") Then
+            If System.IO.Directory.Exists(Path.Combine(strFolderPath, CPUMode_x64)) Then
                 ' A stale x64 folder or UpBatch.bat in the install folder is removed before
                 ' copying. RunUpBatch then only finds the UpBatch.bat that came with this package.
                 DeleteDirectory(Path.Combine(strFolderPath, CPUMode_x64))
@@ -203,7 +203,7 @@ Public Class MainClass
             ' Count see the CPUMode element of the loaded file.
             xmlNodeList = xmlDocument.GetElementsByTagName("CPUMode")
 
-            xmlDocument.Load(Path.Combine(strFolderPath, "Configuration\Settings.xml"))
+            xmlDocument.Load(Path.Combine(strFolderPath, "Configuration", "Settings.xml"))
             If xmlNodeList.Count > 0 AndAlso xmlNodeList.Item(0).InnerText.Equals(CPUMode_x64) Then
                 CPUMode = CPUMode_x64
             End If
@@ -230,7 +230,7 @@ Public Class MainClass
 
             ' A failed copy also removes the partial x64 folder and any copied UpBatch.bat, so no
             ' rollback batch from this package is left behind.
-            If System.IO.Directory.Exists(strFolderPath + "\x64") Then
+            If System.IO.Directory.Exists(Path.Combine(strFolderPath, CPUMode_x64)) Then
                 DeleteDirectory(Path.Combine(strFolderPath, CPUMode_x64))
             End If
 
@@ -355,7 +355,7 @@ Public Class MainClass
             xmlDocument.Save(Config)
 
             '.\ゆうプリR\x64 ⇒ ゆうプリR\x64が存在している場合に削除される。
-            If System.IO.Directory.Exists(strFolderPath + "\x64") Then
+            If System.IO.Directory.Exists(Path.Combine(strFolderPath, CPUMode_x64)) Then
                 DeleteDirectory(Path.Combine(strFolderPath, CPUMode_x64))
             End If
 
@@ -431,7 +431,7 @@ Public Class MainClass
                 ' followed by the password part.
                 Conn_String = CONNECT_PROVIDER & Mdb & "\" & file_name & CONNECT_PROVIDER_Password
             Else
-                xmlDocument.Load(Path.Combine(strFolderPath, "Configuration\Settings.xml"))
+                xmlDocument.Load(Path.Combine(strFolderPath, "Configuration", "Settings.xml"))
                 SqlServerDataSource = xmlDocument.GetElementsByTagName("SqlServerDataSource").Item(0).InnerText
                 SqlServerCatalog = xmlDocument.GetElementsByTagName("SqlServerCatalog").Item(0).InnerText
                 SqlServerUserID = xmlDocument.GetElementsByTagName("SqlServerUserID").Item(0).InnerText

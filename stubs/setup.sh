@@ -3,4 +3,4 @@
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 apt-get update -qq
-apt-get install -y -qq mono-devel libmono-system-windows-forms4.0-cil xvfb xauth xdotool >/dev/null
+apt-get install -y -qq mono-devel libmono-system-windows-forms4.0-cil xvfb xauth xdotool unixodbc libsqliteodbc >/dev/null
