@@ -45,12 +45,16 @@ Public Class ApplyTests
     End Sub
 
     ''' <summary>
-    ''' Job 7: mscript01.sql missing, so UpBatch.bat rolls back with the SQLType.
+    ''' Job 7: a script missing from the version, or a database missing from the installed
+    ''' folder, so UpBatch.bat rolls back with the SQLType.
     ''' </summary>
-    <Fact>
-    Public Sub AScriptThatCannotBeReadRunsUpBatch()
+    <Theory>
+    <InlineData("mscript01.sql")>
+    <InlineData("labelprint02.accdb")>
+    Public Sub AMissingScriptOrDatabaseRunsUpBatch(missing As String)
         Dim installed As String = Fixture.Installed("x86", "0"), version As String = Fixture.Version("2.1.0")
-        File.Delete(Path.Combine(version, "mscript01.sql"))
+        File.Delete(Path.Combine(version, missing))
+        File.Delete(Path.Combine(installed, missing))
         Batch(version, "UpBatch.bat")
         Run(Path.GetDirectoryName(version), installed, "Return", "Return", "Return", "Return")
         Assert.Equal("0", File.ReadAllText(Path.Combine(installed, "UpBatch.bat.out")).Trim())
