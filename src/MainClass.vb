@@ -474,10 +474,15 @@ Public Class MainClass
             ret = True
 
         Catch ex As Exception
-            Conn.Close()
+            ' Only what is open can be closed (State 0 is adStateClosed).
+            If Conn.State <> 0 Then
+                Conn.Close()
+            End If
             Conn = Nothing
 
-            Rs.Close()
+            If Rs.State <> 0 Then
+                Rs.Close()
+            End If
             Rs = Nothing
 
         Finally
@@ -588,7 +593,9 @@ Public Class MainClass
             Conn.Close()
             Conn = Nothing
 
-            Rs.Close()
+            If Rs.State <> 0 Then
+                Rs.Close()
+            End If
             Rs = Nothing
         Finally
 

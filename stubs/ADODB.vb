@@ -30,15 +30,38 @@ Namespace ADODB
             End Using
         End Sub
 
+        ''' <summary>
+        ''' 1 (adStateOpen) while open, else 0 (adStateClosed).
+        ''' </summary>
+        Public ReadOnly Property State As Integer
+            Get
+                Return If(odbc IsNot Nothing AndAlso odbc.State = System.Data.ConnectionState.Open, 1, 0)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' As in ADO, closing a connection that isn't open is an error.
+        ''' </summary>
         Public Sub Close()
-            If odbc IsNot Nothing Then odbc.Close()
+            If State = 0 Then Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
+            odbc.Close()
         End Sub
 
     End Class
 
+    ''' <summary>
+    ''' Nothing opens a recordset here, so it stays closed and, as in ADO, can't be closed.
+    ''' </summary>
     Public Class Recordset
 
+        Public ReadOnly Property State As Integer
+            Get
+                Return 0
+            End Get
+        End Property
+
         Public Sub Close()
+            Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
         End Sub
 
     End Class
