@@ -13,7 +13,6 @@ Public Class MainClass
 #Region "変数宣言"
     Private Shared CPUMode As String = "x86"
     Private Shared strFolderPath As String
-    Private Shared SetupFolder As String
     Private Shared SetupFolderpath As String
     Private Shared SetupFolderVer As String
 
@@ -22,7 +21,6 @@ Public Class MainClass
     ''' </summary>
     Private Shared Conn As Object
     Private Shared Conn_String As String = String.Empty
-    Private Shared m As String = String.Empty
     Private Shared Rs As Object
     Private Shared Config As String
 
@@ -158,9 +156,6 @@ Public Class MainClass
                 '差分フォルダのフルパスを変数へ格納
                 SetupFolderpath = di.FullName
 
-                ' Parent of the package folder, i.e. the folder holding this tool.
-                SetupFolder = Left(di.FullName, InStrRev(di.FullName, Path.DirectorySeparatorChar) - 1)
-
             Next
 
             oFileSystemObject = CreateObject("Scripting.FileSystemObject")
@@ -250,11 +245,7 @@ Public Class MainClass
         Dim fpass3 As String = "Configuration"
 
         Dim xmlDocument As New Xml.XmlDocument
-        Dim xmlload As New Xml.XmlDocument
         Dim iMax As Integer = 0
-
-        Dim ret2 As Integer
-        Dim ret3 As Integer
 
         Try
             'configフォルダのXmlパスを設定。
@@ -307,7 +298,7 @@ Public Class MainClass
                 'DBロールバック
                 If DBUpdateNGFlg = True And File.Exists(Path.Combine(strFolderPath, fname1)) Then
                     'UpBatch実行
-                    ret2 = Shell(Path.Combine(strFolderPath, fname1) & " " & SQLType, AppWinStyle.MinimizedFocus, True)
+                    Shell(Path.Combine(strFolderPath, fname1) & " " & SQLType, AppWinStyle.MinimizedFocus, True)
                     Thread.Sleep(300)
                 End If
             End If
@@ -315,7 +306,7 @@ Public Class MainClass
             ' UpBatchAl.bat runs whenever present, whatever the database outcome.
             If (File.Exists(Path.Combine(strFolderPath, fname2))) Then
                 'UpBatchAl実行
-                ret3 = Shell(Path.Combine(strFolderPath, fname2) & " " & SQLType, AppWinStyle.MinimizedFocus, True)
+                Shell(Path.Combine(strFolderPath, fname2) & " " & SQLType, AppWinStyle.MinimizedFocus, True)
                 Thread.Sleep(300)
             End If
         Catch ex As Exception
@@ -392,13 +383,10 @@ Public Class MainClass
         Dim ret As Boolean = False
 
         Dim Mdb As String
-        Dim Connt_string As String = String.Empty
-
         Dim file_name As String = String.Empty
         Dim CONNECT_PROVIDER As String = "Provider=Microsoft.ACE.OLEDB.12.0; Data Source="
         Dim CONNECT_PROVIDER_Password As String = ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD"
         Dim Connt_string_SQL As String = String.Empty
-        Dim Connt_string_KEY As String = String.Empty
 
         Dim SqlServerDataSource As String
         Dim SqlServerCatalog As String
@@ -410,9 +398,7 @@ Public Class MainClass
             Mdb = String.Empty
             file_name = String.Empty
             Mdb = strFolderPath
-            Connt_string = String.Empty
 
-            Dim seq As String = ""
             Dim ret2 As Integer = 0
 
             Conn = CreateObject("ADODB.Connection")
@@ -484,8 +470,6 @@ Public Class MainClass
                 Rs.Close()
             End If
             Rs = Nothing
-
-        Finally
         End Try
 
         Return ret
@@ -597,8 +581,6 @@ Public Class MainClass
                 Rs.Close()
             End If
             Rs = Nothing
-        Finally
-
         End Try
         Return ret
     End Function
@@ -661,12 +643,6 @@ Public Class MainClass
     ''' The size check runs before writing, so a file can slightly exceed the limit.
     ''' </summary>
     Public Shared Sub WriteTraceLog(ByVal argMessageId As String, ByVal argMessage As String)
-        Dim dtNow As DateTime = New DateTime()
-        Dim tracemessage As String = ""
-        Dim msgMsg As String = ""
-        Dim msg As String = ""
-        Dim strDateYear As String = ""
-
         Dim filepath As String = Path.Combine(strFolderPath, _FILE_NAME)
         Dim filepath2 As String = Path.Combine(strFolderPath, _FILE_NAME2)
 
@@ -697,8 +673,6 @@ Public Class MainClass
                 fs.Seek(0, SeekOrigin.End)
             End If
 
-            Dim trace As System.Diagnostics.StackTrace = New System.Diagnostics.StackTrace()
-
             'ファイルシーク最後
             fs.Seek(0, SeekOrigin.End)
 
@@ -716,12 +690,6 @@ Public Class MainClass
     ''' separator.
     ''' </summary>
     Public Shared Sub WriteTraceDBLog(ByVal argMessageId As String, ByVal argMessage As String)
-        Dim dtNow As DateTime = New DateTime()
-        Dim tracemessage As String = ""
-        Dim msgMsg As String = ""
-        Dim msg As String = ""
-        Dim strDateYear As String = ""
-
         Dim filepath As String = Path.Combine(strFolderPath, _FILE_NAME)
         Dim filepath2 As String = Path.Combine(strFolderPath, _FILE_NAME2)
 
@@ -749,8 +717,6 @@ Public Class MainClass
                 w = New StreamWriter(fs)
                 fs.Seek(0, SeekOrigin.End)
             End If
-
-            Dim trace As System.Diagnostics.StackTrace = New System.Diagnostics.StackTrace()
 
             'ファイルシーク最後
             fs.Seek(0, SeekOrigin.End)
