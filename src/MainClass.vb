@@ -11,7 +11,7 @@ Public Class MainClass
 #End Region
 
 #Region "変数宣言"
-    Private Shared CPUMode As String = "x86"
+    Private Shared CPUMode As String = CPUMode_x86
     Private Shared strFolderPath As String
     Private Shared SetupFolderpath As String
     Private Shared SetupFolderVer As String
@@ -117,10 +117,6 @@ Public Class MainClass
         Dim xmlDocument As New Xml.XmlDocument
         Dim xmlNodeList As Xml.XmlNodeList
         Dim di As IO.DirectoryInfo
-
-        Dim btarget As String
-        Dim bsource As String
-        Dim wpath As String
         Try
             '「ゆうプリR」が正常にインストールされているかチェック
             oFileSystemObject = CreateObject("Scripting.FileSystemObject")
@@ -136,9 +132,8 @@ Public Class MainClass
             filePath = System.Reflection.Assembly.GetExecutingAssembly.Location
 
             '実行ファイルディレクトリ取得
-            wpath = filePath
             ' Folder of the running tool, e.g. C:\work\patch.exe gives C:\work.
-            Dim myPath As String = Left(wpath, InStrRev(wpath, Path.DirectorySeparatorChar) - 1)
+            Dim myPath As String = Left(filePath, InStrRev(filePath, Path.DirectorySeparatorChar) - 1)
 
 
             Dim dirInfo As New IO.DirectoryInfo(myPath)
@@ -204,16 +199,11 @@ Public Class MainClass
             End If
 
             If CPUMode = CPUMode_x64 Then
-                btarget = SetupFolderpath & "\x64"
-                bsource = strFolderPath
-
-                oFileSystemObject.CopyFolder(btarget, bsource)
+                oFileSystemObject.CopyFolder(SetupFolderpath & "\x64", strFolderPath)
             Else
                 ' In x86 mode the whole package folder is copied, its x64 subfolder included;
                 ' EndProcess deletes that folder from the install folder afterwards.
-                btarget = SetupFolderpath
-                bsource = strFolderPath
-                oFileSystemObject.CopyFolder(btarget, bsource)
+                oFileSystemObject.CopyFolder(SetupFolderpath, strFolderPath)
             End If
 
             oFileSystemObject = Nothing
@@ -382,7 +372,6 @@ Public Class MainClass
     Private Shared Function Connection(ByVal SQLType As String, ByVal iMax As Integer, ByVal ConnTestFlg As Boolean) As Boolean
         Dim ret As Boolean = False
 
-        Dim Mdb As String
         Dim file_name As String = String.Empty
         Dim CONNECT_PROVIDER As String = "Provider=Microsoft.ACE.OLEDB.12.0; Data Source="
         Dim CONNECT_PROVIDER_Password As String = ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD"
@@ -395,9 +384,7 @@ Public Class MainClass
 
         Dim xmlDocument As New Xml.XmlDocument
         Try
-            Mdb = String.Empty
             file_name = String.Empty
-            Mdb = strFolderPath
 
             Dim ret2 As Integer = 0
 
@@ -415,7 +402,7 @@ Public Class MainClass
 
                 ' e.g. folder C:\ゆうプリR, pass 1 gives Data Source=C:\ゆうプリR\labelprint01.accdb
                 ' followed by the password part.
-                Conn_String = CONNECT_PROVIDER & Mdb & "\" & file_name & CONNECT_PROVIDER_Password
+                Conn_String = CONNECT_PROVIDER & strFolderPath & "\" & file_name & CONNECT_PROVIDER_Password
             Else
                 xmlDocument.Load(Path.Combine(strFolderPath, "Configuration", "Settings.xml"))
                 SqlServerDataSource = xmlDocument.GetElementsByTagName("SqlServerDataSource").Item(0).InnerText
