@@ -166,7 +166,7 @@ Public Class MainClass
             End If
 
             ' Only digits and dots pass, e.g. "2.1.0" passes but "v2.1" and an empty name fail.
-            If (check(SetupFolderVer)) Then
+            If (IsVersionName(SetupFolderVer)) Then
                 'バリデーション問題なし
             Else
                 MsgBox("差分フォルダが存在しません。" & vbCrLf & _
@@ -369,7 +369,7 @@ Public Class MainClass
     End Sub
 
     'MDB接続チェック
-    Private Shared Function Connection(ByVal SQLType As String, ByVal iMax As Integer, ByVal ConnTestFlg As Boolean) As Boolean
+    Private Shared Function Connection(ByVal SQLType As String, ByVal passIndex As Integer, ByVal ConnTestFlg As Boolean) As Boolean
         Dim ret As Boolean = False
 
         Dim file_name As String = String.Empty
@@ -392,7 +392,7 @@ Public Class MainClass
             Rs = CreateObject("ADODB.Recordset")
 
             If SQLType.Equals("0") Then
-                Select Case iMax
+                Select Case passIndex
                     Case 0 : file_name = "labelprint.accdb"
                     Case 1 : file_name = "labelprint01.accdb"
                     Case 2 : file_name = "labelprint02.accdb"
@@ -421,7 +421,7 @@ Public Class MainClass
             Try
                 ' The version row is written only in the EndProcess call and only on the first
                 ' database. A failed update is just logged and the function still returns True.
-                If iMax = 0 And ConnTestFlg = True Then
+                If passIndex = 0 And ConnTestFlg = True Then
 
                     Connt_string_SQL = "update T070VerInf set download_ver = '" & SetupFolderVer & "',update_ver ='" & SetupFolderVer & "' where ver_sbt = '06'"
 
@@ -464,7 +464,7 @@ Public Class MainClass
     End Function
 
     'DB更新
-    Private Shared Function DBUpdate(ByVal SQLType As String, ByVal iMax As Integer) As Boolean
+    Private Shared Function DBUpdate(ByVal SQLType As String, ByVal passIndex As Integer) As Boolean
         Dim ret As Boolean = False
 
         Dim strLine As String
@@ -485,13 +485,13 @@ Public Class MainClass
             Connt_string_SQL = String.Empty
             Connt_string_KEY = String.Empty
 
-            If iMax = 0 Then
+            If passIndex = 0 Then
                 WriteTraceDBLog("差分適用:", "----------------------Start----------------------   ")
             End If
 
             If SQLType.Equals("0") Then
                 WriteTraceDBLog("mdb", "")
-                Select Case iMax
+                Select Case passIndex
                     Case 0 : file_name = file_name_mdb
                     Case 1 : file_name = file_name_mdb01
                     Case 2 : file_name = file_name_mdb02
@@ -555,7 +555,7 @@ Public Class MainClass
 
             ' The end marker is written after the last pass: pass 3 for Access, or the single pass
             ' when SQLType is "1".
-            If SQLType.Equals("1") Or iMax = 3 Then
+            If SQLType.Equals("1") Or passIndex = 3 Then
                 WriteTraceDBLog("差分適用:", "----------------------End ----------------------   ")
             End If
 
@@ -716,7 +716,7 @@ Public Class MainClass
         End Try
     End Sub
 
-    Private Shared Function check(SetupFolderVer As String) As Boolean
+    Private Shared Function IsVersionName(SetupFolderVer As String) As Boolean
         Dim r As New Regex("^[.0-9]+$")
         Dim m As Match = r.Match(SetupFolderVer)
         Return m.Success
