@@ -1,8 +1,8 @@
 Public Class ApplyTests
 
     ''' <summary>
-    ''' Jobs 2 to 5 and 8 to 10: a version applied to a file-database installation through the
-    ''' folder picker.
+    ''' A version applied to a file-database installation through the folder picker: copy,
+    ''' scripts, UpBatchAl.bat, the recorded version, the tidy-up and the trace log.
     ''' </summary>
     <Fact>
     Public Sub WholeRunAppliesTheVersionToTheFileDatabases()
@@ -45,7 +45,7 @@ Public Class ApplyTests
     End Sub
 
     ''' <summary>
-    ''' Job 7: a script missing from the version, or a database missing from the installed
+    ''' Rollback: a script missing from the version, or a database missing from the installed
     ''' folder, so UpBatch.bat rolls back with the SQLType.
     ''' </summary>
     <Theory>
@@ -61,7 +61,7 @@ Public Class ApplyTests
     End Sub
 
     ''' <summary>
-    ''' Jobs 2 to 4: a version name other than digits and dots, Cancel at the folder picker, and a
+    ''' A version name other than digits and dots, Cancel at the folder picker, and a
     ''' copy that fails (x64 mode, the version without x64/) each end the tool at its fourth dialog
     ''' with the installed folder as it was.
     ''' </summary>

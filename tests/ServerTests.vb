@@ -6,8 +6,8 @@ Public Class ServerTests
     Private Const Server As String = "Driver={SQL Server};server=localhost;database=patchtest;uid=patchtest;pwd=patchtest"
 
     ''' <summary>
-    ''' Job 6, and job 9 on a server database: sscript.sql runs against the server, which then
-    ''' holds the version in row '06'.
+    ''' A server-database installation: sscript.sql runs against the server, which then holds
+    ''' the version in row '06'.
     ''' </summary>
     <Fact>
     Public Sub SscriptRunsAgainstTheServerDatabase()
